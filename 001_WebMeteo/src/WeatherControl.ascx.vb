@@ -203,18 +203,20 @@ Public Class WeatherControl
         Finally
             ' Runs after DataBind, which has already read the rows.
             TableTempMeteo.Dispose()
+            If Not XmlReader1 Is Nothing Then XmlReader1.Close()
             XmlReader1 = Nothing
         End Try
 
     End Sub
 
     ''' <summary>
-    ''' DataItem is only available while DataBind runs; header, footer, separator, selected and edit
-    ''' items are skipped by the type check.
+    ''' DataItem is only available while DataBind runs, so the items that a postback rebuilds from
+    ''' view state are skipped; header, footer, separator, selected and edit items are skipped by the
+    ''' type check.
     ''' </summary>
     Private Sub RepeaterWeather_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataListItemEventArgs) Handles RepeaterWeather.ItemCreated
 
-        If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
+        If Not e.Item.DataItem Is Nothing And (e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem) Then
             With CType(e.Item.FindControl("LabelDate"), Label)
                 ' CStr throws on DBNull, so every row needs DATEJOUR, TEMP_MAX, TEMP_MIN,
                 ' HUMIDITE, LIBELLEJOUR and LIBELLENUIT filled.

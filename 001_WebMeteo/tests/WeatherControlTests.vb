@@ -36,6 +36,12 @@ Public Class WeatherControlTests
         Assert.Equal({"65", "88", "71"}, Labels(html, "LabelHumidite"))
         Assert.Equal({"./WeatherIncons/28.png Mostly Cloudy", "./WeatherIncons/12.png Rain", "./WeatherIncons/30.png Partly Cloudy"}, Images(html, "ImageTempMeteoJour"))
         Assert.Equal({"./WeatherIncons/27.png Mostly Cloudy", "./WeatherIncons/11.png Showers", "./WeatherIncons/29.png Partly Cloudy"}, Images(html, "ImageTempMeteoNuit"))
+
+        ' A postback sends the page's hidden fields back and gets the same days.
+        Dim fields = Regex.Matches(html, "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""").ToDictionary(Function(m) m.Groups(1).Value, Function(m) WebUtility.HtmlDecode(m.Groups(2).Value))
+        Dim response = Await Client.PostAsync("WebForm1.aspx", New FormUrlEncodedContent(fields))
+        Assert.Equal(HttpStatusCode.OK, response.StatusCode)
+        Assert.Equal(dates, Labels(Await response.Content.ReadAsStringAsync(), "LabelDate"))
     End Function
 
     ''' <summary>

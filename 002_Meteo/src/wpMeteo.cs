@@ -289,6 +289,7 @@ namespace Meteo
 			}
 			finally{// RAZ des objets
 				Xdoc = null;
+				objReader.Close();
 				objReader = null;
 			}
 		}
@@ -478,7 +479,7 @@ namespace Meteo
 					firstliteral = new Literal();
 					firstCell.VerticalAlign = VerticalAlign.Top;
 					firstCell.ColumnSpan = 3;
-					firstliteral.Text = "<a href=" + sSiteMeteo + " target=\"_blank\">Prévisions détaillées</a>";
+					firstliteral.Text = "<a href=\"" + HttpUtility.HtmlEncode(sSiteMeteo) + "\" target=\"_blank\">Prévisions détaillées</a>";
 					firstCell.Controls.Add(firstliteral);
 					newRow.Controls.Add(firstCell);
 					tableMeteo.Controls.Add(newRow);
@@ -520,8 +521,17 @@ namespace Meteo
 			tblMeteo = new Table();
 			tblMeteo.Width = new Unit("100%");
 			Controls.Add(tblMeteo);
-			ReadXmlMeteo();
-			tblMeteo.PreRender += new EventHandler(rwMeteo_PreRender);
+			try{
+				ReadXmlMeteo();
+				tblMeteo.PreRender += new EventHandler(rwMeteo_PreRender);
+			}catch
+			{// service météo injoignable ou XML invalide
+				TableCell firstCell = new TableCell();
+				firstCell.Text = "données météo indisponible";
+				TableRow newRow = new TableRow();
+				newRow.Cells.Add(firstCell);
+				tblMeteo.Rows.Add(newRow);
+			}
 			base.CreateChildControls();
 		}
 		/// <summary>

@@ -13,11 +13,25 @@ public class WpMeteoTests
 	const string Resources = "/_wpresources/Meteo/";
 
 	/// <summary>The rows of each web part's table on the page.</summary>
-	static async Task<List<string[]>> Tables(string path)
+	static async Task<List<string[]>> Tables(string path) => Rows(await Client.GetStringAsync(path));
+
+	static List<string[]> Rows(string html) => Regex.Matches(html, "<table.*?</table>", RegexOptions.Singleline)
+		.Select(table => table.Value.Split("</tr>")[..^1]).ToList();
+
+	/// <summary>Serves a page of the test's own, as the host would, holding the given web parts.</summary>
+	static async Task<string> OwnPage(params string[] webParts)
 	{
-		var html = await Client.GetStringAsync(path);
-		return Regex.Matches(html, "<table.*?</table>", RegexOptions.Singleline)
-			.Select(table => table.Value.Split("</tr>")[..^1]).ToList();
+		var page = Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "site", $"test-{Guid.NewGuid():N}.aspx");
+		File.WriteAllText(page, "<%@ Page %><%@ Register TagPrefix=\"wp\" Namespace=\"Meteo\" Assembly=\"Meteo\" %>" + string.Concat(webParts.Select(settings =>
+			$"<wp:wpMeteo runat=\"server\" surl=\"http://127.0.0.1:8091/weather/local/\" {settings} />")));
+		try
+		{
+			return await Client.GetStringAsync(Path.GetFileName(page));
+		}
+		finally
+		{
+			File.Delete(page);
+		}
 	}
 
 	static void AssertInOrder(string text, params string[] parts)
@@ -58,25 +72,27 @@ public class WpMeteoTests
 		Assert.Contains(Resources + "TWClogo_32px.png", rows[3]);
 	}
 
-	/// <summary>Serves a page of the test's own, as the host would, with one web part per day count.</summary>
 	[Fact]
 	public async Task DayCountFrom1To5IsKeptAndOtherValuesFallBackTo2()
 	{
-		int[] counts = [1, 5, 6, 0];
-		var page = Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "site", $"test-{Guid.NewGuid():N}.aspx");
-		File.WriteAllText(page, "<%@ Page %><%@ Register TagPrefix=\"wp\" Namespace=\"Meteo\" Assembly=\"Meteo\" %>" + string.Concat(counts.Select(count =>
-			$"<wp:wpMeteo runat=\"server\" codeVilleMeteo=\"FRXX0076\" surl=\"http://127.0.0.1:8091/weather/local/\" nombreJoursMeteo=\"{count}\" />")));
-		try
-		{
-			var tables = await Tables(Path.GetFileName(page));
-			var days = tables.Select(rows => rows.Sum(row => Regex.Matches(row, "height:40px").Count)).ToArray();
-			Assert.Equal([1, 5, 2, 2], days);
-			Assert.DoesNotContain(tables[0], row => row.Contains("Prévisions<br>"));
-			Assert.Contains(Resources + "14.png", tables[1][6]);
-		}
-		finally
-		{
-			File.Delete(page);
-		}
+		var tables = Rows(await OwnPage(new[] { 1, 5, 6, 0 }.Select(count => $"codeVilleMeteo=\"FRXX0076\" nombreJoursMeteo=\"{count}\"").ToArray()));
+		var days = tables.Select(rows => rows.Sum(row => Regex.Matches(row, "height:40px").Count)).ToArray();
+		Assert.Equal([1, 5, 2, 2], days);
+		Assert.DoesNotContain(tables[0], row => row.Contains("Prévisions<br>"));
+		Assert.Contains(Resources + "14.png", tables[1][6]);
+	}
+
+	[Fact]
+	public async Task SiteLinkKeepsTheWholeSetting()
+	{
+		var html = await OwnPage("codeVilleMeteo=\"FRXX0076\" siteMeteo=\"http://127.0.0.1/meteo de Paris\"");
+		Assert.Contains("<a href=\"http://127.0.0.1/meteo de Paris\" target=\"_blank\">", html);
+	}
+
+	[Fact]
+	public async Task UnknownCityShowsTheUnavailableMessage()
+	{
+		var rows = Rows(await OwnPage("codeVilleMeteo=\"XXXX0000\""))[0];
+		Assert.Contains("données météo indisponible", Assert.Single(rows));
 	}
 }

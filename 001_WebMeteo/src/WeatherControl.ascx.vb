@@ -75,10 +75,10 @@ Public Class WeatherControl
         Dim LaDate As DateTime
         ' Taken once, so the year of each day is computed from the same instant.
         LaDate = DateTime.Now()
-        ' Temp, Tempdate and ChampsDate are declared outside the loop, so a day element missing t,
-        ' d or dt reuses the previous day's value.
-        Dim Temp As String = String.Empty
-        Dim Tempdate As Integer = 0
+        ' LibelleDate, DecalageJour and ChampsDate are declared outside the loop, so a day element
+        ' missing t, d or dt reuses the previous day's value.
+        Dim LibelleDate As String = String.Empty
+        Dim DecalageJour As Integer = 0
         Dim ddate As DateTime
         Dim ChampsDate() As String
         Dim TableTempMeteo As DataTable
@@ -96,26 +96,26 @@ Public Class WeatherControl
             ' The HTTP request happens here; network and parse errors go to the Catch.
             DocXmlMeteo.Load(XmlReader1)
 
-            Dim nodeList As XmlNode
-            Dim noeudemfant As XmlNode
-            nodeList = DocXmlMeteo.DocumentElement
+            Dim noeudracine As XmlNode
+            Dim noeudenfant As XmlNode
+            noeudracine = DocXmlMeteo.DocumentElement
             'Boucle des noeuds potentiels
-            For Each noeudemfant In nodeList.ChildNodes
+            For Each noeudenfant In noeudracine.ChildNodes
                 ' Only dayf children of the root are read; other children of the root are ignored.
-                If noeudemfant.Name.ToLower.Trim = "dayf" Then
+                If noeudenfant.Name.ToLower.Trim = "dayf" Then
 
-                    Dim oNoeudujourfDayf As XmlNode
-                    For Each oNoeudujourfDayf In noeudemfant.ChildNodes
-                        If oNoeudujourfDayf.Name.ToLower.Trim = "day" Then
+                    Dim oNoeudJourDayf As XmlNode
+                    For Each oNoeudJourDayf In noeudenfant.ChildNodes
+                        If oNoeudJourDayf.Name.ToLower.Trim = "day" Then
 
                             Dim attr As XmlAttribute
                             rowcadremeteo = TableTempMeteo.NewRow()
 
-                            If Not oNoeudujourfDayf.Attributes Is Nothing Then
+                            If Not oNoeudJourDayf.Attributes Is Nothing Then
 
                                 'on boucle sur les attributs du noeud en cours
-                                If oNoeudujourfDayf.Attributes.Count > 0 Then
-                                    For Each attr In oNoeudujourfDayf.Attributes
+                                If oNoeudJourDayf.Attributes.Count > 0 Then
+                                    For Each attr In oNoeudJourDayf.Attributes
                                         If attr.Name = "dt" Then
                                             ' Expects the month abbreviation, a space and the day
                                             ' number; dt without a space, or a first day without
@@ -123,26 +123,26 @@ Public Class WeatherControl
                                             ' falls into the Catch.
                                             ChampsDate = attr.Value.Split(CChar(" "))
                                         ElseIf attr.Name = "t" Then
-                                            Temp = attr.Value
+                                            LibelleDate = attr.Value
                                         ElseIf attr.Name = "d" Then
                                             ' A non-numeric d throws here.
-                                            Tempdate = CType(attr.Value, Integer)
+                                            DecalageJour = CType(attr.Value, Integer)
                                         End If
                                     Next
                                     ' Only the year is taken from this: with d = 2, two days are
                                     ' added to now, so a day past the year end shows the following
                                     ' year.
-                                    ddate = LaDate.AddDays(CType(Tempdate, Integer))
-                                    Temp = Me.TransformeMotJourUS_FR(Temp) & " " & ChampsDate(1) & " " & Me.TransformeMotMoisUS_FR(ChampsDate(0)) & " " & ddate.Year
+                                    ddate = LaDate.AddDays(CType(DecalageJour, Integer))
+                                    LibelleDate = Me.TransformeMotJourUS_FR(LibelleDate) & " " & ChampsDate(1) & " " & Me.TransformeMotMoisUS_FR(ChampsDate(0)) & " " & ddate.Year
                                 End If
                             End If
-                            ' When the day has no attributes, Temp is not rebuilt and the previous
-                            ' row's label, or an empty string on the first row, is stored.
-                            rowcadremeteo.Item("DATEJOUR") = Temp
+                            ' When the day has no attributes, LibelleDate is not rebuilt and the
+                            ' previous row's label, or an empty string on the first row, is stored.
+                            rowcadremeteo.Item("DATEJOUR") = LibelleDate
                             Dim nom_noeud_actif As String  'variable pour réduire le nombre de BOUCLE souvent longue
                             Dim noeudfilsact As XmlNode
-                            Dim noeudarpent As XmlNode
-                            For Each noeudfilsact In oNoeudujourfDayf.ChildNodes 'on se déplace d'un niveau inférieur pour "pousser" le flux et obtenir les infos attendus
+                            Dim noeudpetitfils As XmlNode
+                            For Each noeudfilsact In oNoeudJourDayf.ChildNodes 'on se déplace d'un niveau inférieur pour "pousser" le flux et obtenir les infos attendus
                                 nom_noeud_actif = noeudfilsact.Name.ToLower.Trim
                                 If nom_noeud_actif = "hi" Then
                                     rowcadremeteo.Item("TEMP_MAX") = Me.ConversionTemperature(noeudfilsact.InnerText)
@@ -155,27 +155,27 @@ Public Class WeatherControl
                                     ' Humidity and precipitation come only from the daytime part;
                                     ' the night part supplies only its icon and label.
                                     If attr.Value = "d" Then
-                                        For Each noeudarpent In noeudfilsact.ChildNodes
-                                            nom_noeud_actif = noeudarpent.Name.ToLower.Trim
+                                        For Each noeudpetitfils In noeudfilsact.ChildNodes
+                                            nom_noeud_actif = noeudpetitfils.Name.ToLower.Trim
                                             If nom_noeud_actif = "icon" Then
-                                                rowcadremeteo.Item("CODE_IMAGE_JOUR") = noeudarpent.InnerText
+                                                rowcadremeteo.Item("CODE_IMAGE_JOUR") = noeudpetitfils.InnerText
                                             ElseIf nom_noeud_actif = "t" Then
-                                                rowcadremeteo.Item("LIBELLEJOUR") = noeudarpent.InnerText
+                                                rowcadremeteo.Item("LIBELLEJOUR") = noeudpetitfils.InnerText
 
                                             ElseIf nom_noeud_actif = "hmid" Then
-                                                rowcadremeteo.Item("HUMIDITE") = noeudarpent.InnerText
+                                                rowcadremeteo.Item("HUMIDITE") = noeudpetitfils.InnerText
                                             ElseIf nom_noeud_actif = "ppcp" Then
-                                                rowcadremeteo.Item("PRECIPITATION") = noeudarpent.InnerText
+                                                rowcadremeteo.Item("PRECIPITATION") = noeudpetitfils.InnerText
 
                                             End If
                                         Next
                                     ElseIf attr.Value = "n" Then
-                                        For Each noeudarpent In noeudfilsact.ChildNodes
-                                            nom_noeud_actif = noeudarpent.Name.ToLower.Trim
+                                        For Each noeudpetitfils In noeudfilsact.ChildNodes
+                                            nom_noeud_actif = noeudpetitfils.Name.ToLower.Trim
                                             If nom_noeud_actif = "icon" Then
-                                                rowcadremeteo.Item("CODE_IMAGE_NUIT") = noeudarpent.InnerText
+                                                rowcadremeteo.Item("CODE_IMAGE_NUIT") = noeudpetitfils.InnerText
                                             ElseIf nom_noeud_actif = "t" Then
-                                                rowcadremeteo.Item("LIBELLENUIT") = noeudarpent.InnerText
+                                                rowcadremeteo.Item("LIBELLENUIT") = noeudpetitfils.InnerText
                                             End If
                                         Next
                                     End If
@@ -194,11 +194,11 @@ Public Class WeatherControl
             RepeaterWeather.DataSource = TableTempMeteo
             RepeaterWeather.DataBind()
 
-        Catch LeDocumentXML As Exception
+        Catch LaException As Exception
             Me.LabelWeatherXML.Visible = True
 
             ' Appends, so any text already in the label is kept.
-            Me.LabelWeatherXML.Text &= "Chargement du document XML impossible.<br>Exception : " & LeDocumentXML.Message
+            Me.LabelWeatherXML.Text &= "Chargement du document XML impossible.<br>Exception : " & LaException.Message
 
         Finally
             ' Runs after DataBind, which has already read the rows.

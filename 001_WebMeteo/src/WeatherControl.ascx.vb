@@ -132,7 +132,7 @@ Public Class WeatherControl
                                     ' Only the year is taken from this: with d = 2, two days are
                                     ' added to now, so a day past the year end shows the following
                                     ' year.
-                                    ddate = LaDate.AddDays(CType(DecalageJour, Integer))
+                                    ddate = LaDate.AddDays(DecalageJour)
                                     LibelleDate = Me.TransformeMotJourUS_FR(LibelleDate) & " " & ChampsDate(1) & " " & Me.TransformeMotMoisUS_FR(ChampsDate(0)) & " " & ddate.Year
                                 End If
                             End If

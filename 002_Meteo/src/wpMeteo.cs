@@ -240,10 +240,10 @@ namespace Meteo
 							     iNode = iNode.NextSibling){
 								switch (iNode.Name.ToLower().Trim()){
 								case "hi":		// température max
-									sTempMax[globalQtyDays]=ConvertFarenheitToCelsius(iNode.InnerText.ToString());
+									sTempMax[globalQtyDays]=ConvertFarenheitToCelsius(iNode.InnerText);
 									break;
 								case "low":		// température min
-									sTempMin[globalQtyDays]=ConvertFarenheitToCelsius(iNode.InnerText.ToString());
+									sTempMin[globalQtyDays]=ConvertFarenheitToCelsius(iNode.InnerText);
 									break;
 								case "part":	// reste des infos
 									if(iNode.Attributes.Item(0).Value=="d"){ // jour ou nuit
@@ -255,8 +255,8 @@ namespace Meteo
 												sDessinActuel[globalQtyDays]=jNode.InnerText;
 											}
 											if(jNode.Name.ToLower().Trim()=="hmid"){ // humidité 
-												if(jNode.InnerText.ToString()!=""){
-													sHum[globalQtyDays]=jNode.InnerText.ToString() + "%";
+												if(jNode.InnerText!=""){
+													sHum[globalQtyDays]=jNode.InnerText + "%";
 												}else
 												{
 													sHum[globalQtyDays]="";
@@ -270,7 +270,7 @@ namespace Meteo
 												     kNode = kNode.NextSibling){
 													/// vitesse du vent
 													if(kNode.Name.ToLower().Trim()=="s"){
-														sVent[globalQtyDays]=ConvertMphToKmh(kNode.InnerText.ToString());
+														sVent[globalQtyDays]=ConvertMphToKmh(kNode.InnerText);
 														break;}
 												} 
 											}
@@ -301,7 +301,7 @@ namespace Meteo
 		private string ConvertFarenheitToCelsius(string Farenheit){
 			try{
 				decimal decFar = decimal.Parse(Farenheit);
-				decFar = ((decFar-(new decimal(32)))/(new decimal(9))*(new decimal(5)));
+				decFar = (decFar-32)/9*5;
 				decFar = Math.Round(decFar,0);
 				return decFar.ToString() + "°C";
 			}catch{
@@ -316,7 +316,7 @@ namespace Meteo
 		private string ConvertMphToKmh(string sMph){
 			try{
 				decimal decMph = decimal.Parse(sMph);
-				decMph = decMph * (new decimal(16093))/(new decimal(10000));
+				decMph = decMph * 16093/10000;
 				decMph = Math.Round(decMph,0);
 				return decMph.ToString() + " Km/h";
 			}catch{
@@ -337,7 +337,6 @@ namespace Meteo
 				Literal firstliteral = new Literal();
 				Image firstImage = new Image();
 				try{
-					string imageURL;
 					/// ligne d'affichage pour la variante de la météo 
 					/// horizontale ou verticale
 					if(!bAffH){
@@ -352,8 +351,7 @@ namespace Meteo
 					newRow = new TableRow();
 					firstCell = new TableCell();
 					firstCell.VerticalAlign = VerticalAlign.Top;
-					imageURL = this.ClassResourcePath  + "/" + sDessinActuel[0] + ".png";
-					firstImage.ImageUrl = imageURL;
+					firstImage.ImageUrl = this.ClassResourcePath + "/" + sDessinActuel[0] + ".png";
 					firstImage.Height = new Unit("40px");
 					firstImage.Width = new Unit("40px");
 					firstCell.Controls.Add(firstImage);
@@ -398,8 +396,7 @@ namespace Meteo
 							firstCell = new TableCell();
 							firstCell.VerticalAlign = VerticalAlign.Top;
 							firstImage = new Image();
-							imageURL = this.ClassResourcePath   + "/" + sDessinActuel[g] + ".png";
-							firstImage.ImageUrl = imageURL;
+							firstImage.ImageUrl = this.ClassResourcePath + "/" + sDessinActuel[g] + ".png";
 							firstImage.Height = new Unit("40px");
 							firstImage.Width = new Unit("40px");
 							firstCell.Controls.Add(firstImage);
@@ -448,8 +445,7 @@ namespace Meteo
 						firstCell = new TableCell();
 						firstImage = new Image();
 						firstCell.VerticalAlign = VerticalAlign.Top;
-						imageURL = this.ClassResourcePath  + "/" + sDessinActuel[g] + ".png";
-						firstImage.ImageUrl = imageURL;
+						firstImage.ImageUrl = this.ClassResourcePath + "/" + sDessinActuel[g] + ".png";
 						firstImage.Height = new Unit("40px");
 						firstImage.Width = new Unit("40px");
 						firstCell.Controls.Add(firstImage);
@@ -490,8 +486,7 @@ namespace Meteo
 					firstImage = new Image();
 					firstCell.ColumnSpan = 2;
 					firstCell.VerticalAlign = VerticalAlign.Bottom;
-					imageURL = this.ClassResourcePath  + "/TWClogo_32px.png";
-					firstImage.ImageUrl = imageURL;
+					firstImage.ImageUrl = this.ClassResourcePath + "/TWClogo_32px.png";
 					firstCell.Controls.Add(firstImage);
 					newRow.Controls.Add(firstCell);
 					tableMeteo.Controls.Add(newRow);

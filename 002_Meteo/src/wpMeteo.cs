@@ -212,7 +212,7 @@ namespace Meteo
 			/// appel du service météo
 			System.Xml.XmlTextReader objReader = new System.Xml.XmlTextReader(sInputUrl);
 			objReader.XmlResolver = null;
-			int globalQtyDays = 0;
+			int qtyDays = 0;
 			bool bstore = false;
 			try
 			{
@@ -223,43 +223,43 @@ namespace Meteo
 				     mainNode = mainNode.NextSibling){
 					if(mainNode.Name.ToLower()=="cc"){  // partie météo actuelle
 						for (XmlNode myNode = mainNode.FirstChild;
-						     myNode != null && globalQtyDays < sDessinActuel.Length;
+						     myNode != null && qtyDays < sDessinActuel.Length;
 						     myNode = myNode.NextSibling){
 							if(myNode.Name.ToLower().Trim()=="icon"){  // image de la météo actuelle
-								sDessinActuel[globalQtyDays]=myNode.InnerText;
+								sDessinActuel[qtyDays]=myNode.InnerText;
 								break;
 							}
 						}
 					}
 					if(mainNode.Name.ToLower().Trim()=="dayf"){ // partie prévisions
 						for (XmlNode myNode = mainNode.FirstChild;
-						     myNode != null && globalQtyDays < sTempMax.Length;
+						     myNode != null && qtyDays < sTempMax.Length;
 						     myNode = myNode.NextSibling){
 							for (XmlNode iNode = myNode.FirstChild;
 							     iNode != null;
 							     iNode = iNode.NextSibling){
 								switch (iNode.Name.ToLower().Trim()){
 								case "hi":		// température max
-									sTempMax[globalQtyDays]=ConvertFarenheitToCelsius(iNode.InnerText);
+									sTempMax[qtyDays]=ConvertFarenheitToCelsius(iNode.InnerText);
 									break;
 								case "low":		// température min
-									sTempMin[globalQtyDays]=ConvertFarenheitToCelsius(iNode.InnerText);
+									sTempMin[qtyDays]=ConvertFarenheitToCelsius(iNode.InnerText);
 									break;
 								case "part":	// reste des infos
 									if(iNode.Attributes.Item(0).Value=="d"){ // jour ou nuit
 										for (XmlNode jNode = iNode.FirstChild;
 										     jNode != null;
 										     jNode = jNode.NextSibling){
-											if(jNode.Name.ToLower().Trim()=="icon"&&globalQtyDays>0){ // dessin créé par le fournisseur
+											if(jNode.Name.ToLower().Trim()=="icon"&&qtyDays>0){ // dessin créé par le fournisseur
 												/// icon d'aujourd'hui = déjà récupérée au dessus
-												sDessinActuel[globalQtyDays]=jNode.InnerText;
+												sDessinActuel[qtyDays]=jNode.InnerText;
 											}
 											if(jNode.Name.ToLower().Trim()=="hmid"){ // humidité 
 												if(jNode.InnerText!=""){
-													sHum[globalQtyDays]=jNode.InnerText + "%";
+													sHum[qtyDays]=jNode.InnerText + "%";
 												}else
 												{
-													sHum[globalQtyDays]="";
+													sHum[qtyDays]="";
 												}
 												bstore = true;
 												break;
@@ -270,7 +270,7 @@ namespace Meteo
 												     kNode = kNode.NextSibling){
 													/// vitesse du vent
 													if(kNode.Name.ToLower().Trim()=="s"){
-														sVent[globalQtyDays]=ConvertMphToKmh(kNode.InnerText);
+														sVent[qtyDays]=ConvertMphToKmh(kNode.InnerText);
 														break;}
 												} 
 											}
@@ -280,7 +280,7 @@ namespace Meteo
 								}
 							}
 							if (bstore){
-								globalQtyDays++;
+								qtyDays++;
 								bstore = false;
 							}
 						} 

@@ -3,6 +3,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+Imports System.Threading
 Imports Xunit
 
 ''' <summary>
@@ -63,6 +64,15 @@ Public Class WeatherControlTests
             Assert.Empty(Labels(html, "LabelDate"))
         Finally
             Directory.Delete(folder, True)
+            ' Mono restarts the site when a Web.config goes, and leaves a request sent while it
+            ' unloads unanswered: ask until the site answers, so that the next test finds it up.
+            For attempt = 1 To 30
+                Try
+                    Client.Send(New HttpRequestMessage(HttpMethod.Get, "WebForm1.aspx"), New CancellationTokenSource(TimeSpan.FromSeconds(10)).Token).Dispose()
+                    Exit For
+                Catch ex As OperationCanceledException
+                End Try
+            Next
         End Try
     End Function
 End Class
